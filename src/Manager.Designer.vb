@@ -1,0 +1,34 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class Manager
+    Inherits BaseForm.RegitWindow
+
+    'Form 重写 Dispose，以清理组件列表。
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Windows 窗体设计器所必需的
+    Private components As System.ComponentModel.IContainer
+
+    ' 注意: 以下过程是 Windows 窗体设计器所必需的
+    ' 可以使用 Windows 窗体设计器修改它。  
+    ' 不要使用代码编辑器修改它。
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container
+        Me.SuspendLayout()
+        '
+        'Manager
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(9.0!, 18.0!)
+        Me.ClientSize = New System.Drawing.Size(446, 304)
+        Me.Name = "Manager"
+        Me.ResumeLayout(False)
+
+    End Sub
+
+End Class
