@@ -140,10 +140,10 @@ Module M_ET199
         Dim dwIndex As Integer                '//      Index of the found device
         Dim dwVersion As Integer          '//      Version of the device
         Dim hLock As Integer                  '//      Reserved
-        <VBFixedArray(11)> Dim reserve() As Byte    '//      Reserved
+        <VBFixedArray(11), MarshalAs(UnmanagedType.ByValArray, SizeConst:=12)> Dim reserve() As Byte    '//      Reserved
         Dim dwCustomer As Integer             '//      Customer code
-        <VBFixedArray(15)> Dim bAtr() As Byte                    '//      ATR of the found device
-        <VBFixedArray(7)> Dim bID() As Byte                    '//      Reserved
+        <VBFixedArray(15), MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)> Dim bAtr() As Byte                    '//      ATR of the found device
+        <VBFixedArray(7), MarshalAs(UnmanagedType.ByValArray, SizeConst:=8)> Dim bID() As Byte                    '//      Reserved
         Dim dwAtrLen As Integer
         ''' <summary>
         ''' Structures cannot size array fields where they are declared, so the three arrays stay
@@ -162,7 +162,7 @@ Module M_ET199
     '// this file like opening any other data files.
     Public Structure ET_CREATEDIRINFO
         Dim dwETCreateDirInfoSize As Integer
-        <VBFixedArray(15)> Dim szAtr() As Byte
+        <VBFixedArray(15), MarshalAs(UnmanagedType.ByValArray, SizeConst:=16)> Dim szAtr() As Byte
         ''' <summary>
         ''' As with ET_CONTEXT.Initialize, szAtr is Nothing until this sizes it to 16 bytes.
         ''' </summary>
@@ -246,7 +246,7 @@ Module M_ET199
     Public Declare Function ETChangePin Lib "ET199_32" (ByRef pETCtx As ET_CONTEXT, ByRef pbOldPin As Byte, ByVal dwOldPinLen As Integer, ByRef pbNewPin As Byte, ByVal dwNewPinLen As Integer, ByVal dwPinType As Integer, ByVal byPinTryCount As Byte) As Integer
 
     Public Declare Function ETWriteFile Lib "ET199_32" (ByRef pETCtx As ET_CONTEXT, ByVal lpszFileID As String, ByVal dwOffset As Integer, ByRef pBuffer As Integer, ByVal dwBufferSize As Integer) As Integer
-    Public Declare Function ETWriteFileEx Lib "ET199_32" Alias "ETWriteFile" (ByRef pETCtx As ET_CONTEXT, ByVal lpszFileID As String, ByVal dwOffset As Integer, ByVal pBuffer As Integer, ByVal dwBufferSize As Integer, ByVal dwFileSize As Integer, ByRef pdwBytesWritten As Integer, ByVal dwFlags As Integer, ByVal bFileType As Byte) As Integer
+    Public Declare Function ETWriteFileEx Lib "ET199_32" (ByRef pETCtx As ET_CONTEXT, ByVal lpszFileID As String, ByVal dwOffset As Integer, ByVal pBuffer As Integer, ByVal dwBufferSize As Integer, ByVal dwFileSize As Integer, ByRef pdwBytesWritten As Integer, ByVal dwFlags As Integer, ByVal bFileType As Byte) As Integer
 
     Public Declare Function ETExecute Lib "ET199_32" (ByRef pETCtx As ET_CONTEXT, ByVal lpszFileID As String, ByRef pInBuffer As Integer, ByVal dwInbufferSize As Integer, ByRef pOutBuffer As Integer, ByVal dwOutBufferSize As Integer, ByRef pdwBytesReturned As Integer) As Integer
 

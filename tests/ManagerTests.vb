@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Runtime.InteropServices
 Imports System.Text
 Imports ET199ComLib
 Imports Microsoft.Win32
@@ -231,6 +232,13 @@ Public Class ManagerTests
         Dim data() As Byte = Encoding.ASCII.GetBytes("123456789")
         Assert.That(WithCrc(data), [Is].EqualTo(data.Concat(New Byte() {&H4B, &H37})))
         Assert.That(WithCrc(New Byte() {}), [Is].EqualTo(New Byte() {&HFF, &HFF}))
+    End Sub
+
+    <Test>
+    Public Sub TheKeyStructuresMarshalAtTheirNativeLayout()
+        Dim declared As Reflection.Assembly = GetType(Manager).Assembly
+        Assert.That(Marshal.OffsetOf(declared.GetType("UseManager.M_ET199+ET_CONTEXT"), "dwAtrLen").ToInt32(), [Is].EqualTo(52))
+        Assert.That(Marshal.SizeOf(declared.GetType("UseManager.M_ET199+ET_CREATEDIRINFO")), [Is].EqualTo(20))
     End Sub
 
     <Test>
