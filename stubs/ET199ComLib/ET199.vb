@@ -26,7 +26,7 @@ Public Class ET199Class
 
     ''' <summary>
     ''' Places a program on the stand-in key under fileId: a function from the input bytes to
-    ''' the reply. Nothing takes it off again. For tests only.
+    ''' the reply; passing Nothing takes it off again. For tests only.
     ''' </summary>
     Public Shared Sub PlaceProgram(ByVal fileId As String, ByVal program As Func(Of Byte(), Byte()))
         If program Is Nothing Then
