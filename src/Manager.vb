@@ -90,8 +90,7 @@ Public Class Manager
 #Region "检测设备"
     '判断加密狗是不是插入
     Public Sub iskey()
-        ' 2414 and 772 are the decimal forms of the VID and PID constants.
-        If (Not myusb.CompareID(2414, 772)) Then
+        If (Not myusb.CompareID(VID, PID)) Then
             RaiseEvent NoDev()
         End If
     End Sub
