@@ -171,7 +171,6 @@ Public Class Manager
             ' Only the len bytes the key reported are copied, not the whole 151-byte buffer.
             Dim odata(len - 1) As Byte
             Dim ndata(-1) As Byte
-            Dim s() As Char = CType("", Char())
             System.Array.Copy(sysoutdata, odata, len)
             ' The key reply plus a 2-byte CRC (len + 2 bytes) is stored as the registry
             ' UserName value.
@@ -441,18 +440,15 @@ Public Class Manager
         Dim bcupid() As Byte = System.Text.Encoding.ASCII.GetBytes(instru.cupid)
         Dim bmacid() As Byte = System.Text.Encoding.ASCII.GetBytes(instru.macid)
         Dim bhdid() As Byte = System.Text.Encoding.ASCII.GetBytes(instru.hdid)
-        Dim temp(5) As Byte
+        Dim thdr(5) As Byte
         ' Each length is converted to Byte, so a length over 255 throws OverflowException.
-        temp(0) = CType(instru.len_ran, Byte)
-        temp(1) = CType(bkeyid.Length, Byte)
-        temp(2) = CType(bcupid.Length, Byte)
-        temp(3) = CType(bmacid.Length, Byte)
-        temp(4) = CType(bhdid.Length, Byte)
-        temp(5) = &HFF
-        Dim thdr() As Byte = temp
-        ' daa is used only to size bytedata.
-        Dim daa(bkeyid.Length + bcupid.Length + bmacid.Length + bhdid.Length + instru.ramval.Length + thdr.Length - 1) As Object
-        ReDim bytedata(daa.Length - 1)
+        thdr(0) = CType(instru.len_ran, Byte)
+        thdr(1) = CType(bkeyid.Length, Byte)
+        thdr(2) = CType(bcupid.Length, Byte)
+        thdr(3) = CType(bmacid.Length, Byte)
+        thdr(4) = CType(bhdid.Length, Byte)
+        thdr(5) = &HFF
+        ReDim bytedata(bkeyid.Length + bcupid.Length + bmacid.Length + bhdid.Length + instru.ramval.Length + thdr.Length - 1)
         System.Array.Copy(thdr, 0, bytedata, 0, thdr.Length)
         System.Array.Copy(instru.ramval, 0, bytedata, thdr.Length, instru.ramval.Length)
         System.Array.Copy(bkeyid, 0, bytedata, thdr.Length + instru.ramval.Length, bkeyid.Length)
@@ -537,8 +533,7 @@ Public Class Manager
     End Function
     Function GetKeyID() As Byte()
         Dim obid() As Byte = CType(et.ID, Byte())
-        Dim Bid() As Byte = obid
-        Return Bid
+        Return obid
     End Function
 
 #End Region
