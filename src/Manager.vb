@@ -312,14 +312,14 @@ Public Class Manager
             MsgBox(path & "导出失败", MsgBoxStyle.OkOnly, "提示")
         End Try
     End Sub
-    Private Sub ReadFlie()
-        Dim save As New OpenFileDialog()
+    Private Sub ReadFile()
+        Dim open As New OpenFileDialog()
         '得到保存的路径
         Dim path As String = ""
         If path = "" Then
-            save.Filter = ".reg|*.reg"
-            If save.ShowDialog() = DialogResult.OK Then
-                path = System.Environment.GetFolderPath(Environment.SpecialFolder.MyComputer) & save.FileName
+            open.Filter = ".reg|*.reg"
+            If open.ShowDialog() = DialogResult.OK Then
+                path = System.Environment.GetFolderPath(Environment.SpecialFolder.MyComputer) & open.FileName
             Else
                 Exit Sub
             End If
@@ -592,7 +592,7 @@ Public Class Manager
         MyBase.onSaveAsFlie_Click(e)
     End Sub
     Protected Overrides Sub onRegit_Click(ByVal e As System.EventArgs)
-        ReadFlie()
+        ReadFile()
         MyBase.onRegit_Click(e)
     End Sub
     Protected Overrides Sub onGetIDinfo_Click(ByVal e As System.EventArgs)
